@@ -137,7 +137,7 @@ Public Class Belvatra
             ' The file name is the series followed by the number, for example "TO" and 125 give
             ' TO125.txt. FileMode.Create overwrites an existing file. PackNumber is not part of
             ' the name, so each pack printed for the same transfer replaces the previous file.
-            Dim path As String = Print_FilePath & "\" & Output & ".txt"
+            Dim path As String = IO.Path.Combine(Print_FilePath, Output & ".txt")
             fs1 = New FileStream(path, FileMode.Create, FileAccess.Write, FileShare.Write)
             sw1 = New StreamWriter(fs1)
             sw1.WriteLine(Chr(27) & "M")
