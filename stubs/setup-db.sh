@@ -4,7 +4,7 @@
 # further .sql files given as arguments. Running it again does no harm.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-if ! command -v pg_ctlcluster >/dev/null; then
+if ! compgen -G "/usr/lib/postgresql/*/bin/postgres" >/dev/null; then
     apt-get update
     DEBIAN_FRONTEND=noninteractive apt-get install -y postgresql
 fi
