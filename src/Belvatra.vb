@@ -35,6 +35,8 @@ Public Class Belvatra
         Dim CustomerName As String
         Dim CustomerTIN As String
         Dim CustomerAddress, CustomerAddress1, Customeraddress2, customeraddress3 As String
+        Dim fs1 As FileStream = Nothing
+        Dim sw1 As StreamWriter = Nothing
         Try
             ' The folder must exist before the FileStream is created, or creating the file fails.
             If Directory.Exists(Print_FilePath) = False Then
@@ -50,8 +52,6 @@ Public Class Belvatra
             Dim PrintWidth As Integer = 84
             Dim Output, FileName, StoreCode As String
             Dim xcd As XmlDocument
-            Dim fs1 As FileStream
-            Dim sw1 As StreamWriter
             Dim POnumber As String
             Dim xdLine As XmlNodeList
             Dim GrandtotalQty, GrandTotalAmount, TotalMrp As Double
@@ -187,7 +187,7 @@ Public Class Belvatra
             sw1.Write("Product Name".PadRight(15))
             sw1.Write("AltCode ".PadRight(8))
             sw1.Write("P.Unit ".PadLeft(6))
-            sw1.Write("Qty ".PadLeft(5))
+            sw1.Write("Qty ".PadLeft(6))
             sw1.Write("Unit ".PadRight(5))
             sw1.Write("MRP ".PadLeft(10))
             sw1.Write("TaxRate ".PadRight(9))
@@ -250,7 +250,7 @@ Public Class Belvatra
             ' header.
             sw1.Write("Transfer Memo No   : " & CStr(Print_TransactionNumber))
             ' This date is the moment of printing, not the transfer date printed in the header.
-            sw1.WriteLine(("Date : " & Format(DateTime.Now, "dd/MM/yyyy hh:mm")).PadLeft(60))
+            sw1.WriteLine(("Date : " & Format(DateTime.Now, "dd/MM/yyyy HH:mm")).PadLeft(60))
             sw1.WriteLine()
             sw1.WriteLine(CustomerName)
             If CustomerAddress <> "" Then
@@ -278,6 +278,11 @@ Public Class Belvatra
 
         Catch ex As Exception
             PrintResult = Helper.FormatErrorMessage(ex, ErrorMsgFormat.HTML)
+        Finally
+            ' A step that fails above skips the closes in Try: release the slip and the connection here.
+            If sw1 IsNot Nothing Then sw1.Close()
+            If fs1 IsNot Nothing Then fs1.Close()
+            If Con IsNot Nothing Then Con.Close()
         End Try
         Return PrintResult
     End Function

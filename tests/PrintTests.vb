@@ -19,14 +19,18 @@ Public Class PrintTests
         " (901, '2026-12-01', 125, 2, 1, '1002', 'Soap Bar', 2, 15, 27), (901, '2026-12-01', 125, 3, 2, '1003', 'Steel Bucket', 1, 250, 212.5)"
 
     Public Sub New()
+        Run(TestData)
+    End Sub
+
+    Private Shared Function Run(Sql As String) As Object
         Using Con As DbConnection = Helper.GetConnection()
             Con.Open()
             Using Cmd As DbCommand = Con.CreateCommand()
-                Cmd.CommandText = TestData
-                Cmd.ExecuteNonQuery()
+                Cmd.CommandText = Sql
+                Return Cmd.ExecuteScalar()
             End Using
         End Using
-    End Sub
+    End Function
 
     ' Prints pack 1 of a transfer of 1 December 2026 in series TO into a new folder, as the host
     ' does; Lines gets the slip's lines, or Nothing when no slip was written.
@@ -60,6 +64,15 @@ Public Class PrintTests
         Assert.DoesNotContain("Steel Bucket", Text)
         Assert.Contains("Total".PadLeft(30) & "5".PadLeft(22) & "135".PadLeft(32), Lines)
         Assert.Contains("MRPValue : 150", Lines)
+    End Sub
+
+    ' Each print must give its connection back, or the server runs out of them.
+    <Fact>
+    Public Sub PrintsMoreSlipsThanTheServerTakesConnections()
+        Dim Lines As String() = Nothing
+        For i As Integer = 1 To CInt(Run("SHOW max_connections"))
+            Assert.Equal("1", Print(901, 902, 125, Lines))
+        Next
     End Sub
 
     <Fact>
