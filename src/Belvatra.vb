@@ -3,7 +3,6 @@ Imports System.Data.Common
 Imports System.Xml
 Imports System.IO
 Imports Fennoren.Web.Util4TOPackingPrint
-Imports System.Runtime.InteropServices
 Imports Fennoren.Shopaid.Interfaces
 Public Class Belvatra
     Implements Fennoren.Shopaid.Interfaces.ITOPackingFormat 
@@ -24,17 +23,14 @@ Public Class Belvatra
     ''' </summary>
     Private PrintResult As String = "1"
     Private Con As DbConnection
-    Private Cmd As DbCommand
-    Private ParentFolderName As String
 
     Public Function CreatePrint() As Object Implements Fennoren.Shopaid.Interfaces.ITOPackingFormat.CreatePrint
         Dim HeaderPrint, DetailPrint As String
         Dim CompanyName As String = ""
         Dim storeaddress1, storeaddress2, storeaddress3, PhoneNumber, storeName, TINNumber As String
-        Dim storestreet As String
         Dim CustomerName As String
         Dim CustomerTIN As String
-        Dim CustomerAddress, CustomerAddress1, Customeraddress2, customeraddress3 As String
+        Dim CustomerAddress, Customeraddress2, customeraddress3 As String
         Dim fs1 As FileStream = Nothing
         Dim sw1 As StreamWriter = Nothing
         Try
@@ -50,19 +46,15 @@ Public Class Belvatra
                 Con.Open()
             End If
             Dim PrintWidth As Integer = 84
-            Dim Output, FileName, StoreCode As String
+            Dim Output As String
             Dim xcd As XmlDocument
-            Dim POnumber As String
             Dim xdLine As XmlNodeList
             Dim GrandtotalQty, GrandTotalAmount, TotalMrp As Double
             Dim xd, xdDetails As XmlDocument
             Dim ht As Hashtable
-            Dim xnCount, xnDetail As XmlNode
+            Dim xnCount As XmlNode
             Dim xnStore As XmlNode
             Dim Result As String
-            Dim Po As String
-
-            StoreCode = CStr(Print_StoreCode)
 
             ht = New Hashtable
             ht.Add("fDate", Print_TransactionDate)
@@ -133,7 +125,6 @@ Public Class Belvatra
             xcd.LoadXml(DetailPrint)
             xnCount = xd.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
             Output = Print_TransactionSeries & Print_TransactionNumber
-            FileName = "FileName"
             ' The file name is the series followed by the number, for example "TO" and 125 give
             ' TO125.txt. FileMode.Create overwrites an existing file. PackNumber is not part of
             ' the name, so each pack printed for the same transfer replaces the previous file.
