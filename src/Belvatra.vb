@@ -50,9 +50,9 @@ Public Class Belvatra
             Dim xcd As XmlDocument
             Dim xdLine As XmlNodeList
             Dim GrandtotalQty, GrandTotalAmount, TotalMrp As Double
-            Dim xd, xdDetails As XmlDocument
+            Dim xd, xdStoreDetails As XmlDocument
             Dim ht As Hashtable
-            Dim xnCount As XmlNode
+            Dim xnTransferOut As XmlNode
             Dim xnStore As XmlNode
             Dim Result As String
 
@@ -79,13 +79,13 @@ Public Class Belvatra
             ' rethrown together with the procedure name.
             Result = Fennoren.Web.Help.Helper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_StoreCode))
             If Result.Contains("<StoreDetails>") = True Then
-                xdDetails = New XmlDocument
-                xdDetails.LoadXml(Result)
-                xnStore = xdDetails.DocumentElement.SelectSingleNode("//StoreDetails/Store")
+                xdStoreDetails = New XmlDocument
+                xdStoreDetails.LoadXml(Result)
+                xnStore = xdStoreDetails.DocumentElement.SelectSingleNode("//StoreDetails/Store")
             Else
                 Throw New ApplicationException(Result & " - " & "ssp_GetStoreDetails4PrintOut")
             End If
-            xnStore = xdDetails.SelectSingleNode("//StoreDetails/Store")
+            xnStore = xdStoreDetails.SelectSingleNode("//StoreDetails/Store")
             ' A missing attribute returns Nothing here, so the Value access throws and the store
             ' details are reported as an error message.
             storeaddress1 = xnStore.Attributes("Address1").Value
@@ -106,12 +106,12 @@ Public Class Belvatra
             ' Customer Address
             Result = Helper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", CStr(Print_CustomerCode))
             If Result.Contains("<StoreDetails>") = True Then
-                xdDetails = New XmlDocument
-                xdDetails.LoadXml(Result)
+                xdStoreDetails = New XmlDocument
+                xdStoreDetails.LoadXml(Result)
             Else
                 Throw New ApplicationException(Result & "-" & "ssp_GetStoreDetails4PrintOut")
             End If
-            xnStore = xdDetails.SelectSingleNode("//StoreDetails/Store")
+            xnStore = xdStoreDetails.SelectSingleNode("//StoreDetails/Store")
             CustomerAddress = xnStore.Attributes("Address1").Value
             customeraddress2 = xnStore.Attributes("Address2").Value
             customeraddress3 = xnStore.Attributes("Address3").Value
@@ -123,7 +123,7 @@ Public Class Belvatra
 
             xcd = New XmlDocument
             xcd.LoadXml(DetailPrint)
-            xnCount = xd.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
+            xnTransferOut = xd.DocumentElement.SelectSingleNode("//TransferOutCopy/TransferOut")
             Output = Print_TransactionSeries & Print_TransactionNumber
             ' The file name is the series followed by the number, for example "TO" and 125 give
             ' TO125.txt. FileMode.Create overwrites an existing file. PackNumber is not part of
@@ -153,7 +153,7 @@ Public Class Belvatra
             ' The attribute string is converted for the numeric comparison; a value of 1 marks the
             ' transfer as cancelled. A non-numeric value throws, and the Catch turns it into the
             ' returned message.
-            If xnCount.Attributes("TransactionValidity").Value = 1 Then
+            If xnTransferOut.Attributes("TransactionValidity").Value = 1 Then
                 sw1.WriteLine((Type & "-Cancelled").PadLeft(PrintWidth / 2 + ((Type & "-Cancelled").Length / 2)))
             Else
                 ' Type is the Type property; if it is Nothing, PadLeft throws.
@@ -161,10 +161,10 @@ Public Class Belvatra
             End If
 
             sw1.Write("Transfer Memo No : " & Output)
-            sw1.WriteLine(("Date : " & xnCount.Attributes("TransferOutDate").Value).PadLeft(60))
+            sw1.WriteLine(("Date : " & xnTransferOut.Attributes("TransferOutDate").Value).PadLeft(60))
 
             sw1.Write("Series           : " & Print_TransactionSeries)
-            sw1.WriteLine(("Packing : " & Print_PackNumber & " of " & xnCount.Attributes("PackingListCount").Value).PadLeft(63))
+            sw1.WriteLine(("Packing : " & Print_PackNumber & " of " & xnTransferOut.Attributes("PackingListCount").Value).PadLeft(63))
 
             sw1.WriteLine("From Store       : " & storeName)
             sw1.WriteLine("To Store         : " & CustomerName)
